@@ -23,7 +23,7 @@ Namespace Services
                 Using sha As SHA256 = SHA256.Create()
                     ' Produces 64 lowercase hex characters. The script later compares this with
                     ' certutil output case-insensitively.
-                    Return Convert.ToHexString(sha.ComputeHash(stream)).ToLowerInvariant()
+                    Return BitConverter.ToString(sha.ComputeHash(stream)).Replace("-", "").ToLowerInvariant()
                 End Using
             End Using
         End Function
@@ -35,7 +35,7 @@ Namespace Services
             If String.IsNullOrWhiteSpace(config.FileSha256) Then Return False
 
             ' This is the file the helper script overwrites and restarts.
-            Dim currentPath As String = Environment.ProcessPath
+            Dim currentPath As String = Reflection.Assembly.GetEntryAssembly()?.Location
             If String.IsNullOrWhiteSpace(currentPath) OrElse Not IO.File.Exists(currentPath) Then Return False
 
             ' A fresh GUID per run keeps leftovers from earlier attempts from clashing with this
@@ -46,7 +46,7 @@ Namespace Services
                 ' The whole file is buffered in memory. A failed request or a timeout throws out
                 ' of this method before anything is written.
                 Dim downloadedFile As Byte() = Await client.GetByteArrayAsync(config.DownloadUrl)
-                Await IO.File.WriteAllBytesAsync(downloadPath, downloadedFile)
+                IO.File.WriteAllBytes(downloadPath, downloadedFile)
             End Using
 
             Dim expectedSha256 As String = If(config.FileSha256, String.Empty).Trim().ToLowerInvariant()
@@ -76,7 +76,7 @@ Namespace Services
                 "set ""TARGET=" & escapedCurrentPath & """",
                 "set ""SOURCE=" & escapedDownloadPath & """",
                 "set ""EXPECTED=" & escapedSha256 & """",
-                "set ""TTBPID=" & Environment.ProcessId.ToString(Globalization.CultureInfo.InvariantCulture) & """",
+                "set ""TTBPID=" & Process.GetCurrentProcess().Id.ToString(Globalization.CultureInfo.InvariantCulture) & """",
                 "set /a WAITCOUNT=0",
                 ":wait_for_ixnetec",
                 "tasklist /FI ""PID eq %TTBPID%"" 2>nul | find ""%TTBPID%"" >nul",
@@ -108,7 +108,7 @@ Namespace Services
                 "start """" ""%TARGET%""",
                 "exit /b 1"
             }
-            Await IO.File.WriteAllLinesAsync(scriptPath, scriptLines)
+            IO.File.WriteAllLines(scriptPath, scriptLines)
 
             ' /d skips AutoRun commands and /c closes cmd when the script ends.
             Dim startInfo As New ProcessStartInfo("cmd.exe", "/d /c """ & scriptPath & """") With {
