@@ -1,6 +1,10 @@
 Imports System.Drawing.Drawing2D
 
 Friend Module PremiumShapes
+    ' The fill and edge that the text fields and the link buttons share.
+    Friend ReadOnly FieldFill As Color = Color.FromArgb(16, 18, 23)
+    Friend ReadOnly FieldEdge As Color = Color.FromArgb(62, 66, 76)
+
     Public Function RoundedRect(bounds As Rectangle, radius As Integer) As GraphicsPath
         Dim diameter = Math.Max(1, Math.Min(radius * 2, Math.Min(bounds.Width, bounds.Height)))
         Dim path As New GraphicsPath()
@@ -72,7 +76,7 @@ Friend Class PremiumInput
 
     Public ReadOnly Property Input As New PremiumTextBox() With {
         .BorderStyle = BorderStyle.None,
-        .BackColor = Color.FromArgb(16, 18, 23),
+        .BackColor = FieldFill,
         .ForeColor = Color.White
     }
 
@@ -102,7 +106,7 @@ Friend Class PremiumInput
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         e.Graphics.Clear(Input.BackColor)
-        DrawBorder(e.Graphics, Me, 10, Color.FromArgb(62, 66, 76))
+        DrawBorder(e.Graphics, Me, 10, FieldEdge)
     End Sub
 End Class
 
@@ -134,8 +138,8 @@ Friend Class PremiumActionButton
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         Dim g = e.Graphics
-        g.Clear(Color.FromArgb(16, 18, 23))
-        DrawBorder(g, Me, 10, Color.FromArgb(62, 66, 76))
+        g.Clear(FieldFill)
+        DrawBorder(g, Me, 10, FieldEdge)
 
         Dim icon As New Rectangle(16, (Height - 28) \ 2, 28, 28)
         Select Case Glyph
