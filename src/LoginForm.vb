@@ -338,6 +338,8 @@ Public Class LoginForm
         ' The link is disabled so a second click cannot start another check while this one awaits.
         ' It is re-enabled in Finally.
         If label IsNot Nothing Then label.Enabled = False
+        ' Finally ends the busy state only if this check began it, so a login in progress keeps it.
+        Dim startedBusy As Boolean = False
 
         SetStatus("Checking for updates...")
 
@@ -366,6 +368,7 @@ Public Class LoginForm
                 Return
             End If
 
+            startedBusy = loginButton.Enabled
             SetBusy(True, $"Downloading IXNETEC {latest}...")
 
             Dim updated = Await UpdateService.DownloadAndInstallAsync(config)
@@ -390,7 +393,7 @@ Public Class LoginForm
             ' The update path may have already called Application.Exit(). Disposed controls must
             ' not be touched.
             If Not IsDisposed Then
-                SetBusy(False)
+                If startedBusy Then SetBusy(False)
                 If label IsNot Nothing Then label.Enabled = True
             End If
         End Try
