@@ -75,7 +75,7 @@ Public Class LoginForm
             .TextAlign = ContentAlignment.MiddleCenter,
             .Bounds = New Rectangle(52, 48, 461, 43)
         }
-        Dim [sub] As New Label With {
+        Dim subtitle As New Label With {
             .Text = "S E C U R E   D E S K T O P   A C C E S S",
             .Font = New Font("Segoe UI", 7.5F),
             .ForeColor = Color.FromArgb(150, 158, 170),
@@ -143,7 +143,7 @@ Public Class LoginForm
         }
         AddHandler updates.LinkClicked, AddressOf CheckUpdates_LinkClicked
 
-        card.Controls.AddRange(New Control() {miniTitle, title, [sub], emailInput, passwordInput, rememberMe, showPassword, forgotPassword, loginButton, progress, statusLabel, support, website, updates})
+        card.Controls.AddRange(New Control() {miniTitle, title, subtitle, emailInput, passwordInput, rememberMe, showPassword, forgotPassword, loginButton, progress, statusLabel, support, website, updates})
         emailInput.TabIndex = 0
         passwordInput.TabIndex = 1
         ' The wrappers have TabStop off, so Tab reaches the inner text boxes. Their indices are
