@@ -9,7 +9,7 @@ Namespace Services
 
         Public Shared Function UpdateAvailable(currentVersion As String, config As ClientConfig) As Boolean
             If config Is Nothing OrElse String.IsNullOrWhiteSpace(config.LatestVersion) Then Return False
-            Return VersionService.IsBelowMinimum(currentVersion, config.LatestVersion)
+            Return VersionService.IsOlder(currentVersion, config.LatestVersion)
         End Function
 
         Private Shared Function EscapeCmdValue(value As String) As String
