@@ -289,10 +289,10 @@ Public Class LoginForm
             End If
 
             ' Only attach AFTER the auto-fill above, so this doesn't fire during load.
-            ' Also: Ticking "Remember me" saves (or clears, if unticked).
+            ' Ticking "Remember me" saves (or clears, if unticked).
             AddHandler rememberMe.CheckedChanged, AddressOf RememberMe_CheckedChanged
 
-            ' Also: Once ticked, keep the saved copy in sync as the user fixes a
+            ' Once ticked, keep the saved copy in sync as the user fixes a
             ' mistyped username or password — no need to untick/retick to update it.
             AddHandler emailBox.TextChanged, AddressOf RememberMe_FieldsChanged
             AddHandler passwordBox.TextChanged, AddressOf RememberMe_FieldsChanged
@@ -300,8 +300,7 @@ Public Class LoginForm
     End Sub
 
     ''' <summary>
-    ''' Ticking the box saves the current credentials and UNTICKING removes them,
-    ''' satisfying "remember the password unless I untick it".
+    ''' Ticking the box saves the current credentials and unticking removes them.
     ''' </summary>
     Private Sub RememberMe_CheckedChanged(sender As Object, e As EventArgs)
         ' Unticking removes the stored credentials, not just the tick.
